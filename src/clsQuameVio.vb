@@ -7,7 +7,7 @@ Public Class clsQuameVio
     ''' </summary>
     Private strConnectionString As String
     Private dirPath As String = My.Application.Info.DirectoryPath
-    Private filePath As String = dirPath + "\NorvivexPriceList.html"
+    Private filePath As String = IO.Path.Combine(dirPath, "NorvivexPriceList.html")
     ''' <summary>
     ''' Row counter for product rows. It runs across the whole list rather than restarting per
     ''' group, and Main resets it to 1 after each written file.
@@ -25,13 +25,13 @@ Public Class clsQuameVio
             If My.Computer.FileSystem.FileExists(filePath) Then
                 My.Computer.FileSystem.DeleteFile(filePath)
             End If
-            If My.Computer.FileSystem.FileExists(dirPath + "\logo.jpg") Then
-                My.Computer.FileSystem.DeleteFile(dirPath + "\logo.jpg")
+            If My.Computer.FileSystem.FileExists(IO.Path.Combine(dirPath, "logo.jpg")) Then
+                My.Computer.FileSystem.DeleteFile(IO.Path.Combine(dirPath, "logo.jpg"))
             End If
 
             ' The page loads the image by the relative name logo.jpg, so it must sit in the same
             ' folder as the HTML file.
-            My.Resources.logo.Save(dirPath + "\logo.jpg")
+            My.Resources.logo.Save(IO.Path.Combine(dirPath, "logo.jpg"))
 
             strConnectionString = strConnString
 
@@ -109,7 +109,7 @@ Public Class clsQuameVio
             fileString += "</body></html>" + vbCrLf
 
             My.Computer.FileSystem.WriteAllText(Me.filePath, fileString, True)
-            Process.Start(filePath)
+            If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", """" + filePath + """") Else Process.Start(filePath)
             ' Blocks the calling thread for 2 seconds after launching the default handler for
             ' .html.
             System.Threading.Thread.Sleep(2000)

@@ -2,6 +2,8 @@ Public Class PriceListTests
     Implements IClassFixture(Of SqlServerFixture)
 
     Private ReadOnly database As SqlServerFixture
+    ''' <summary>Where Main writes: the folder of the loaded library (under xunit, its shadow copy).</summary>
+    Private ReadOnly folder As String = Path.GetDirectoryName(GetType(HighLevelDll).Assembly.Location)
 
     Public Sub New(ByVal fixture As SqlServerFixture)
         database = fixture
@@ -11,7 +13,7 @@ Public Class PriceListTests
     Private Function RunPage(ByVal userId As Integer) As String
         Dim plugIn As clsNorvivex3HighLevelDll = New HighLevelDll
         Assert.Equal(0, plugIn.Main(database.ConnectionString, userId, "pw"))
-        Return File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(HighLevelDll).Assembly.Location), "NorvivexPriceList.html"))
+        Return File.ReadAllText(Path.Combine(folder, "NorvivexPriceList.html"))
     End Function
 
     ''' <summary>The price table's cells in order; a group heading, which spans the table, as "#name".</summary>
@@ -32,7 +34,7 @@ Public Class PriceListTests
                         PersianDigits(calendar.GetYear(Date.Now)) & "</td>", page)
         Assert.Equal({"#ابزار", "۱", "پیچ گوشتی", "", "۸۵۰۰۰", "۲", "دریل", "دریل چکشی ۱۳ میلیمتر", "۱۲۵۰۰۰۰",
                       "#لوازم برقی", "۳", "لامپ", "کم مصرف", "۴۵۰۰۰", "#کابل", "۴", "کابل مسی", "هر متر", "۳۲۰۰۰"}, Cells(page))
-        Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(GetType(HighLevelDll).Assembly.Location), "logo.jpg")))
+        Assert.True(File.Exists(Path.Combine(folder, "logo.jpg")))
     End Sub
 
     <Fact>

@@ -138,11 +138,13 @@ Public Class clsQuameVio
             dataAdaptor.SelectCommand.Parameters.AddWithValue("@iParentID", iParentID)
             Dim dataSet As New DataSet
 
-            sqlConnection.Open()
-            dataAdaptor.Fill(dataSet, "tblIMS_GroupComponentProduct")
-            ' The connection is closed before iterating because the DataSet holds the rows.
-            ' Without this, every level of recursion would keep a connection open.
-            sqlConnection.Close()
+            Using sqlConnection
+                sqlConnection.Open()
+                dataAdaptor.Fill(dataSet, "tblIMS_GroupComponentProduct")
+                ' The connection is closed before iterating because the DataSet holds the rows.
+                ' Without this, every level of recursion would keep a connection open.
+                sqlConnection.Close()
+            End Using
 
 
             For Each dr In dataSet.Tables("tblIMS_GroupComponentProduct").Rows
@@ -209,9 +211,11 @@ Public Class clsQuameVio
             dataAdaptor.SelectCommand.Parameters.AddWithValue("@iPId", strInputUserID)
             Dim dataSet As New DataSet
 
-            sqlConnection.Open()
-            dataAdaptor.Fill(dataSet, "tblIMS_UserAccess")
-            sqlConnection.Close()
+            Using sqlConnection
+                sqlConnection.Open()
+                dataAdaptor.Fill(dataSet, "tblIMS_UserAccess")
+                sqlConnection.Close()
+            End Using
 
             If dataSet.Tables("tblIMS_UserAccess").Rows.Count() = 0 Then
                 Select Case strInputUserID

@@ -17,7 +17,7 @@ Public Class clsQuameVio
     Private objPersianCalendar As New Globalization.PersianCalendar
 
 
-    Public Sub Main(ByVal strConnString As String, ByVal strUserID As Integer, ByVal strPassword As String)
+    Public Sub Main(ByVal strConnString As String, ByVal iUserID As Integer, ByVal strPassword As String)
         Try
 
             ' The file is deleted first because WriteAllText below appends. Without the delete, a
@@ -102,7 +102,7 @@ Public Class clsQuameVio
             fileString += "<br />" + vbCrLf
             fileString += "<br />" + vbCrLf
 
-            fileString += GroupTelephones(strUserID) + vbCrLf
+            fileString += GroupTelephones(iUserID) + vbCrLf
             fileString += "</tr>" + vbCrLf
             fileString += "</table>" + vbCrLf
 
@@ -200,7 +200,7 @@ Public Class clsQuameVio
     ''' in does. Any id not listed falls to the last case. Returns an empty string if the query
     ''' fails.
     ''' </summary>
-    Public Function GroupTelephones(ByVal strInputUserID As Integer)
+    Public Function GroupTelephones(ByVal iUserID As Integer)
         Dim strTelephone As String = ""
         Try
             Dim strSQL As String
@@ -208,7 +208,7 @@ Public Class clsQuameVio
             strSQL = "SELECT * FROM tblIMS_UserAccess WHERE iPId = @iPId"
             Dim sqlConnection As New SqlClient.SqlConnection(strConnectionString)
             Dim dataAdaptor As New SqlClient.SqlDataAdapter(strSQL, sqlConnection)
-            dataAdaptor.SelectCommand.Parameters.AddWithValue("@iPId", strInputUserID)
+            dataAdaptor.SelectCommand.Parameters.AddWithValue("@iPId", iUserID)
             Dim dataSet As New DataSet
 
             Using sqlConnection
@@ -218,7 +218,7 @@ Public Class clsQuameVio
             End Using
 
             If dataSet.Tables("tblIMS_UserAccess").Rows.Count() = 0 Then
-                Select Case strInputUserID
+                Select Case iUserID
                     Case 501
                         strTelephone = "تلفن: 55501030"
                     Case 546

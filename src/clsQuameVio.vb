@@ -12,7 +12,7 @@ Public Class clsQuameVio
     ''' Row counter for product rows. It runs across the whole list rather than restarting per
     ''' group, and Main resets it to 1 after each written file.
     ''' </summary>
-    Private i As Integer = 1
+    Private iRowNumber As Integer = 1
     Private fileString As String = ""
     Private objPersianCalendar As New Globalization.PersianCalendar
 
@@ -114,7 +114,7 @@ Public Class clsQuameVio
             ' .html.
             System.Threading.Thread.Sleep(2000)
             fileString = ""
-            i = 1
+            iRowNumber = 1
 
         Catch ex As Exception
             MessageBox.Show(ex.Message)
@@ -150,7 +150,7 @@ Public Class clsQuameVio
             For Each dr In dataSet.Tables("tblIMS_GroupComponentProduct").Rows
 
                 fileString += "<tr>" + vbCrLf
-                ' Type 0 is a group heading. It is not numbered and does not advance i.
+                ' Type 0 is a group heading. It is not numbered and does not advance iRowNumber.
                 If dr("iType").ToString = "0" Then
                     fileString += "<td class='tableRow2' colspan='4'>" + vbCrLf
                     fileString += dr("chName").ToString
@@ -159,7 +159,7 @@ Public Class clsQuameVio
 
                 Else
                     fileString += "<td style='border: 1px solid gray;text-indent:5px;font-size:11pt;text-align:center;'>" + vbCrLf
-                    fileString += FarsiLibrary.Utils.toFarsi.Convert(i.ToString)
+                    fileString += FarsiLibrary.Utils.toFarsi.Convert(iRowNumber.ToString)
                     fileString += "</td>" + vbCrLf
 
                     fileString += "<td class='tableRow'>" + vbCrLf
@@ -175,7 +175,7 @@ Public Class clsQuameVio
                     fileString += FarsiLibrary.Utils.toFarsi.Convert(dr("iPrice").ToString)
                     fileString += "</td>" + vbCrLf
 
-                    i += 1
+                    iRowNumber += 1
 
                 End If
 

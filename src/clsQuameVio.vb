@@ -129,7 +129,6 @@ Public Class clsQuameVio
     ''' </summary>
     Private Sub BuildHTMLFile(ByVal iParentID As Integer)
         Try
-            Dim dr As DataRow
             Dim strSQL As String = "SELECT * FROM tblIMS_GroupComponentProduct " + _
                                    "WHERE bwebshow = 1 and iParentID = @iParentID ORDER BY iTreeId"
 
@@ -147,7 +146,7 @@ Public Class clsQuameVio
             End Using
 
 
-            For Each dr In dataSet.Tables("tblIMS_GroupComponentProduct").Rows
+            For Each dr As DataRow In dataSet.Tables("tblIMS_GroupComponentProduct").Rows
 
                 fileString += "<tr>" + vbCrLf
                 ' Type 0 is a group heading. It is not numbered and does not advance iRowNumber.
@@ -185,7 +184,7 @@ Public Class clsQuameVio
                 ' Every row is recursed into, products included. A failure at one level shows a
                 ' message and skips that level's remaining siblings, but the caller's loop
                 ' continues.
-                Me.BuildHTMLFile(dr("iId").ToString)
+                Me.BuildHTMLFile(dr("iId"))
 
             Next
 
